@@ -77,7 +77,7 @@ Public Class StatReport14622018
         Dim sp As String = My.Application.Info.DirectoryPath & "\StatReportTemplate14622018.xlsx"
 
         If Not File.Exists(sp) Then
-            mCallback.MsgBox(1, SStr(safStrings.str_ErrorTemplateMissing, sp), SAFTypeLibNET.SAFMsgBoxStyle.MsgBoxOKOnly + SAFTypeLibNET.SAFMsgBoxStyle.MsgBoxExclamation, "", "", 0)
+            mCallback.MsgBox(1, SStr(safStrings.str_ErrTemplateFileNoFound, sp), SAFTypeLibNET.SAFMsgBoxStyle.MsgBoxOKOnly + SAFTypeLibNET.SAFMsgBoxStyle.MsgBoxExclamation, "", "", 0)
             GoTo labEnd
         End If
 
@@ -113,7 +113,7 @@ Public Class StatReport14622018
         Do While Not rec.EOF
             ' A repeated item name stops the export, since one cell cannot hold two amounts.
             If vals.ContainsKey(Convert.ToString(rec.Field("name"))) Then
-                mCallback.MsgBox(1, SStr(safStrings.str_ErrReportItemNotUnique, Convert.ToString(rec.Field("name"))), SAFMsgBoxStyle.MsgBoxOKOnly, "", "", 0)
+                mCallback.MsgBox(1, SStr(safStrings.str_ErrDuplicateRows, Convert.ToString(rec.Field("name"))), SAFMsgBoxStyle.MsgBoxOKOnly, "", "", 0)
                 GoTo labEnd
             Else
                 ' CDbl raises an error on a null amount, which jumps to labErrHandler before
@@ -241,7 +241,7 @@ labErrHandler:
         sType = me_SAFObject.SAFType
 
 
-        ServFunctions.SAFServFunctions.ParamsValue(me_Properties, "FileMask") = SStr(safStrings.str_ParamFileMask, s, s)
+        ServFunctions.SAFServFunctions.ParamsValue(me_Properties, "FileMask") = SStr(safStrings.strStatReportFileMask, s, s)
         SAFPluginNET_ISAFImportExportNET_SetOptions = True
 
         me_SAFObject = Nothing
@@ -253,7 +253,7 @@ labErrHandler:
     ''' </summary>
     Private Sub Class_Initialize_Renamed()
         me_Properties = VB6Helper.VB6Helper.CreateParams
-        ServFunctions.SAFServFunctions.ParamsValue(me_Properties, "FileMask") = SStr(safStrings.str_ParamFileMask, "", "")
+        ServFunctions.SAFServFunctions.ParamsValue(me_Properties, "FileMask") = SStr(safStrings.strStatReportFileMask, "", "")
         ServFunctions.SAFServFunctions.ParamsValue(me_Properties, "Mode") = "Normal"
         ServFunctions.SAFServFunctions.ParamsValue(me_Properties, "ErrResponse") = "Ask"
 
@@ -270,9 +270,9 @@ labErrHandler:
     End Sub
 
     ''' <summary>
-    ''' Has no Implements clause and always returns Nothing.
+    ''' Export only; importing does nothing and returns Nothing.
     ''' </summary>
-    Function ImportData(SAFConnect As ISAFConnect, FileName As String) As Object
+    Function ImportData(SAFConnect As ISAFConnect, FileName As String) As Object Implements SAFPluginNET.ISAFImportExportNET.ImportData
         ImportData = Nothing
     End Function
 

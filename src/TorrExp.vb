@@ -278,7 +278,7 @@ Importazione_ERR:
 
             list_string = me_SAFObject.SAFType
 
-            ParamsValue(me_Properties, "FileMask") = SStr(safStrings.str_ExpFileMask, nomefile, nomefile)
+            ParamsValue(me_Properties, "FileMask") = SStr(safStrings.strFileMask, nomefile, nomefile)
 
             SetOptions = True
             me_SAFObject = Nothing
@@ -292,9 +292,9 @@ Importazione_ERR:
     ''' </summary>
     Private Sub Class_Initialize_Renamed()
         'verifiche preliminari per seleziona definizione
-        me_Properties = CreateParams()
+        me_Properties = VB6Helper.VB6Helper.CreateParams()
 
-        ParamsValue(me_Properties, "FileMask") = SStr(safStrings.str_ExpFileMask, "", "")
+        ParamsValue(me_Properties, "FileMask") = SStr(safStrings.strFileMask, "", "")
         ParamsValue(me_Properties, "Mode") = "Normal"
         ParamsValue(me_Properties, "ErrResponse") = "Ask"
 
@@ -363,7 +363,7 @@ Importazione_ERR:
         Return Nothing
     End Function
 
-    ReadOnly Property ImportFileMask() As String
+    ReadOnly Property ImportFileMask() As String Implements ISAFImportExportNET.ImportFileMask
         Get
             Return Nothing
         End Get
