@@ -38,12 +38,22 @@ Public Class StatReportTests
     End Sub
 
     <Fact>
-    Public Sub AStatementOfAnotherKindOrWithARepeatedItemGivesNoFile()
+    Public Sub AWrongStatementOrAMissingTemplateGivesNoFile()
         Export(2)
         Assert.Equal("Wrong report selected, structure is invalid", Host.Messages.First())
         Assert.False(IO.File.Exists(FileName))
         Export(3)
         Assert.Contains("Duplicate rows in report - 'A05_1'", Host.Messages.Last(Function(m) m.StartsWith("Duplicate")))
+        Assert.False(IO.File.Exists(FileName))
+
+        Dim template = Path.Combine(Path.GetDirectoryName(GetType(Mellaria.SAF.SAFTorrImpExpNET.DefaultPlugin).Assembly.Location), "StatReportTemplate14622018.xlsx")
+        IO.File.Move(template, template & ".away")
+        Try
+            Export(1)
+        Finally
+            IO.File.Move(template & ".away", template)
+        End Try
+        Assert.Contains("Template file not found", Host.Messages.Last(Function(m) m.StartsWith("Template")))
         Assert.False(IO.File.Exists(FileName))
     End Sub
 End Class
