@@ -35,8 +35,8 @@ Public Class StatReport14622018
     Private tmpFilter As String
 
     ''' <summary>
-    ''' Always returns Nothing; the outcome is shown through mCallback, which must be set before
-    ''' this is called.
+    ''' Always returns Nothing; the outcome is shown through mCallback, or in the message window
+    ''' when the report cannot be made. mCallback must be set before this is called.
     ''' </summary>
     Private Function SAFPluginNET_ISAFImportExportNET_ExportData(SAFObject As ISAFObject, Selection As Object, FileName As String) As Object Implements SAFPluginNET.ISAFImportExportNET.ExportData
 
@@ -54,6 +54,7 @@ Public Class StatReport14622018
         Dim mISAFServer As ISAFServer
 
         On Error GoTo labErrHandler
+        err_sub = "StatReport14622018.ExportData"
         mISAFConnect = SAFObject.SAFConnect
         mISAFServer = mISAFConnect.Parent
 
@@ -77,7 +78,7 @@ Public Class StatReport14622018
         Dim sp As String = My.Application.Info.DirectoryPath & "\StatReportTemplate14622018.xlsx"
 
         If Not File.Exists(sp) Then
-            mCallback.MsgBox(1, SStr(safStrings.str_ErrTemplateFileNoFound, sp), SAFTypeLibNET.SAFMsgBoxStyle.MsgBoxOKOnly + SAFTypeLibNET.SAFMsgBoxStyle.MsgBoxExclamation, "", "", 0)
+            err_out = SStr(safStrings.str_ErrTemplateFileNoFound, sp)
             GoTo labEnd
         End If
 
@@ -87,7 +88,7 @@ Public Class StatReport14622018
         SQLText = "select *  from wpstatmamount  where idwpstatement=" & SAFObject.Field("id") & " and name in('a01_1','a01_2','a01_3','a02_1','a06_3','a20_1')"
         rec = mISAFServer.InitObject(SQLText, "", "", "", SAFRecordSetType.Dynamic)
         If rec.Count <> 6 Then
-            mCallback.MsgBox(1, SStr(safStrings.str_ErrWrongReportSelected), SAFMsgBoxStyle.MsgBoxOKOnly + SAFMsgBoxStyle.MsgBoxExclamation, "", "", 0)
+            err_out = SStr(safStrings.str_ErrWrongReportSelected)
             GoTo labEnd
         End If
 
@@ -95,7 +96,7 @@ Public Class StatReport14622018
         ' The template is only read; SaveAs writes the filled copy to FileName.
         ePPexcel = New ExcelPackage(New IO.FileInfo(sp))
         If ePPexcel Is Nothing Then
-            mCallback.MsgBox(1, SStr(safStrings.str_ErrCannotCreateEPPExcel), SAFMsgBoxStyle.MsgBoxOKOnly + SAFMsgBoxStyle.MsgBoxExclamation, "", "", 0)
+            err_out = SStr(safStrings.str_ErrCannotCreateEPPExcel)
 
             GoTo labEnd
         End If
@@ -113,7 +114,7 @@ Public Class StatReport14622018
         Do While Not rec.EOF
             ' A repeated item name stops the export, since one cell cannot hold two amounts.
             If vals.ContainsKey(Convert.ToString(rec.Field("name"))) Then
-                mCallback.MsgBox(1, SStr(safStrings.str_ErrDuplicateRows, Convert.ToString(rec.Field("name"))), SAFMsgBoxStyle.MsgBoxOKOnly, "", "", 0)
+                err_out = SStr(safStrings.str_ErrDuplicateRows, Convert.ToString(rec.Field("name")))
                 GoTo labEnd
             Else
                 ' CDbl raises an error on a null amount, which jumps to labErrHandler before
@@ -208,9 +209,12 @@ labEnd: 'end of the main processing+ autoclose after errors also
         ' error log.
         err_sub = ""
 labErrHandler:
+        ' Taken before On Error Resume Next, which clears Err.
+        If err_sub <> "" Then err_sub = err_sub & vbNewLine & Err.Description
         On Error Resume Next
 
         If err_sub <> "" Then
+            If ePPexcel IsNot Nothing Then ePPexcel.Dispose()
             ' Appends to a log named after the output file with .err added, e.g. report.xlsx.err.
             fileErr = New StreamWriter(FileName & ".err", True)
             fileErr.Write(vbNewLine & "****** Errors " & Today & " " & TimeOfDay & " ******" & vbNewLine & err_sub & vbNewLine & Err.Description)

@@ -6,13 +6,15 @@ Public Class StatReportTests
 
     Public Sub New()
         ' Statement 1 holds every item a01_1 .. a20_3 with the amount NN * 10 + K for aNN_K;
-        ' statement 2 is of another kind; statement 3 repeats an item.
-        Host.Server.ExecuteSQL("INSERT INTO WPStatement (ID) VALUES (1), (2), (3);
+        ' statement 2 is of another kind; statement 3 repeats an item; statement 4 holds only the
+        ' six items that mark the kind.
+        Host.Server.ExecuteSQL("INSERT INTO WPStatement (ID) VALUES (1), (2), (3), (4);
             WITH RECURSIVE n(i) AS (SELECT 1 UNION ALL SELECT i + 1 FROM n WHERE i < 20), k(j) AS (SELECT 1 UNION ALL SELECT j + 1 FROM k WHERE j < 3)
             INSERT INTO WPStatmAmount (IDWPStatement, Name, AmountBase) SELECT 1, printf('a%02d_%d', i, j), i * 10 + j FROM n, k;
             INSERT INTO WPStatmAmount (IDWPStatement, Name, AmountBase) VALUES (2, 'a01_1', 5);
             INSERT INTO WPStatmAmount (IDWPStatement, Name, AmountBase) SELECT 3, Name, AmountBase FROM WPStatmAmount WHERE IDWPStatement = 1;
-            INSERT INTO WPStatmAmount (IDWPStatement, Name, AmountBase) VALUES (3, 'A05_1', 1);")
+            INSERT INTO WPStatmAmount (IDWPStatement, Name, AmountBase) VALUES (3, 'A05_1', 1);
+            INSERT INTO WPStatmAmount (IDWPStatement, Name, AmountBase) SELECT 4, Name, 1 FROM WPStatmAmount WHERE IDWPStatement = 1 AND Name IN ('a01_1', 'a01_2', 'a01_3', 'a02_1', 'a06_3', 'a20_1');")
     End Sub
 
     Private Sub Export(statement As Integer)
@@ -38,22 +40,28 @@ Public Class StatReportTests
     End Sub
 
     <Fact>
-    Public Sub AWrongStatementOrAMissingTemplateGivesNoFile()
-        Export(2)
-        Assert.Equal("Wrong report selected, structure is invalid", Host.Messages.First())
-        Assert.False(IO.File.Exists(FileName))
-        Export(3)
-        Assert.Contains("Duplicate rows in report - 'A05_1'", Host.Messages.Last(Function(m) m.StartsWith("Duplicate")))
+    Public Sub EachFailureIsReportedAndGivesNoFile()
+        Dim shown = TestHost.WindowTexts(Sub()
+                                             Export(2)
+                                             Export(3)
+                                         End Sub)
+        Assert.Equal({"Wrong report selected, structure is invalid", "Duplicate rows in report - 'A05_1'. Each row should be with unique name."}, shown)
         Assert.False(IO.File.Exists(FileName))
 
         Dim template = Path.Combine(Path.GetDirectoryName(GetType(Mellaria.SAF.SAFTorrImpExpNET.DefaultPlugin).Assembly.Location), "StatReportTemplate14622018.xlsx")
         IO.File.Move(template, template & ".away")
         Try
-            Export(1)
+            shown = TestHost.WindowTexts(Sub() Export(1))
         Finally
             IO.File.Move(template & ".away", template)
         End Try
-        Assert.Contains("Template file not found", Host.Messages.Last(Function(m) m.StartsWith("Template")))
+        Assert.StartsWith("Template file not found", shown.Single())
         Assert.False(IO.File.Exists(FileName))
+        Assert.Empty(Host.Messages)
+
+        Export(4)
+        Assert.StartsWith("StatReport14622018.ExportData" & vbNewLine & "The given key 'a02_2'", Host.Messages.Single())
+        Assert.False(IO.File.Exists(FileName))
+        Assert.True(IO.File.Exists(FileName & ".err"))
     End Sub
 End Class

@@ -1,4 +1,6 @@
+Imports System.Windows.Forms
 Imports Mellaria.SAF.SAFTypeLibNET
+Imports Mellaria.SAF.SAFCompNET
 Imports Mellaria.SAF.SAFPluginNET
 Imports Mellaria.SAF.SAFServer
 Imports Mellaria.SAF.SAFTorrImpExpNET
@@ -26,6 +28,24 @@ Friend Class TestHost
         Dim plugin = New DefaultPlugin().CreatePlugin(name, language)
         plugin.Callback = Me
         Return plugin
+    End Function
+
+    ''' <summary>
+    ''' Runs a job and closes each message window that it opens; returns the windows' texts.
+    ''' </summary>
+    Public Shared Function WindowTexts(job As Action) As List(Of String)
+        Dim shown As New List(Of String)
+        Using timer As New Timer With {.Interval = 200}
+            AddHandler timer.Tick, Sub()
+                                       For Each form In Application.OpenForms.OfType(Of frmImpMessagesBase)().ToList()
+                                           shown.Add(form.Messages)
+                                           form.Close()
+                                       Next
+                                   End Sub
+            timer.Start()
+            job()
+        End Using
+        Return shown
     End Function
 
     Public Function Column(table As String, field As String) As List(Of String)
