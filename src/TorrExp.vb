@@ -63,6 +63,7 @@ Public Class TorrExp
 
         'must call in all functions
         On Error GoTo Importazione_ERR
+        me_errors = "TorrExp.ExportData"
 
         'Overall progress (import process cycle is 1)
         i = 1
@@ -240,8 +241,11 @@ Public Class TorrExp
 
         me_errors = ""
 Importazione_ERR:
+        ' Taken before On Error Resume Next, which clears Err.
+        If me_errors <> "" Then me_errors = me_errors & vbCrLf & Err.Description
         On Error Resume Next
         If me_errors <> "" Then
+            If stream IsNot Nothing Then stream.Close()
             stream = New StreamWriter(FileName & ".err", True)
             stream.Write(vbCrLf & "****** Errors " & Today & " " & TimeOfDay & " ******" & vbCrLf & me_errors & vbCrLf & Err.Description)
             stream.Close()

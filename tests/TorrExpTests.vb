@@ -56,6 +56,16 @@ Public Class TorrExpTests
     End Sub
 
     <Fact>
+    Public Sub ARuntimeErrorIsReportedAndKeepsTheLinesWritten()
+        Host.Server.ExecuteSQL("DROP TABLE WRPersonWork; CREATE TABLE WRPersonWork (ID INTEGER PRIMARY KEY, IDWRPerson INTEGER, Workload REAL);
+            INSERT INTO WRPersonWork (ID, IDWRPerson, Workload) VALUES (11, 1, 1), (12, 2, 0.5), (13, 1, NULL);")
+        Assert.Equal({"T1", "P2"}, Export(Nothing).Select(Function(l) l.Split(";"c)(0)))
+        Assert.StartsWith("TorrExp.ExportData" & vbCrLf & "Conversion from type 'DBNull'", Host.Messages.Single())
+        Assert.Equal(SAFMsgBoxStyle.vbExclamation, Host.Styles.Single())
+        Assert.True(IO.File.Exists(FileName & ".err"))
+    End Sub
+
+    <Fact>
     Public Sub TheSelectionDecidesTheRecords()
         Assert.Equal({"T1", "P1"}, Export(New Integer() {1, 3}).Select(Function(l) l.Split(";"c)(0)))
         Assert.Equal({"P2"}, Export(2).Select(Function(l) l.Split(";"c)(0)))
