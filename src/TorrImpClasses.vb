@@ -218,15 +218,16 @@ Public Class TorrImp
             mCallback.Notify(124, enuSAFNotifies.CloseDialog)
         End If
         Dim Idx_Pers As Integer = -1, Idx_TorId As Integer = -1
-        ' cnt is the upper bound of Lines, so the piece after the last CRLF is never read. A
-        ' file ending with a line break loses no row; otherwise its last row is not imported.
-        For I = 0 To cnt - 1
+        ' cnt is the upper bound of Lines, so the piece after the last CRLF is read too. Blank
+        ' rows, such as the empty piece after a final line break, are skipped.
+        For I = 0 To cnt
             If I = 0 Then
                 mFirstRow = True
             Else
                 mFirstRow = False
             End If
             mFileRow = Trim(Lines(I))
+            If mFileRow = "" And Not mFirstRow Then Continue For
 
             ' Fields are semicolon-separated. Tab is used only when the row contains no
             ' semicolon.
@@ -236,7 +237,7 @@ Public Class TorrImp
             End If
             If mFirstRow Then
                 'first row
-                For J = 0 To UBound(ss) - 1
+                For J = 0 To UBound(ss)
                     If Utf Then
                         Person = Trim(ss(J))
                     Else

@@ -1,7 +1,5 @@
 Imports System.Text
-Imports System.Windows.Forms
 Imports Mellaria.SAF.SAFTypeLibNET
-Imports Mellaria.SAF.SAFCompNET
 
 Public Class TorrImpTests
     Private Const Header As String = "TÖR ID;Kande tyyp (R/M/T);Töötaja isikukood;Töötaja sünniaeg (kui IK ei ole)" & vbCrLf
@@ -21,33 +19,26 @@ Public Class TorrImpTests
 
     <Fact>
     Public Sub ImportSetsTheRegisterIdsOfTheNamedPersons()
-        Import(Header & "T100;R;38001010001;" & vbCrLf & "T300;R;50003030003;" & vbCrLf, True)
+        Import(Header & "T100;R;38001010001;" & vbCrLf & "T300;R;50003030003;", True)
         Assert.Equal({"T100", "OLD2", "T300"}, Host.Column("WRPerson", "EmplRegCode"))
         Assert.Equal({"Import finished"}, Host.Messages)
     End Sub
 
     <Fact>
     Public Sub MissingPersonsGoToTheErrFileAndTheMessageWindow()
-        Dim shown As String = Nothing
-        Using timer As New Timer With {.Interval = 200}
-            AddHandler timer.Tick, Sub()
-                                       For Each form In Application.OpenForms.OfType(Of frmImpMessagesBase)().ToList()
-                                           shown = form.Messages
-                                           form.Close()
-                                       Next
-                                   End Sub
-            timer.Start()
-            Dim errFile = Import(Header & "T200;R;49002020002;" & vbCrLf & "T900;R;39909090009;" & vbCrLf, False)
-            Assert.Contains("Missing persons:" & vbCrLf & "39909090009" & vbCrLf, IO.File.ReadAllText(errFile))
-        End Using
-        Assert.Contains("39909090009", shown)
+        Dim errFile As String = Nothing
+        Dim shown = TestHost.WindowTexts(Sub() errFile = Import(Header & "T200;R;49002020002;" & vbCrLf & "T900;R;39909090009;" & vbCrLf, False))
+        Assert.Contains("Missing persons:" & vbCrLf & "39909090009" & vbCrLf, IO.File.ReadAllText(errFile))
+        Assert.Contains("39909090009", shown.Single())
         Assert.Equal({"OLD1", "T200", "OLD3"}, Host.Column("WRPerson", "EmplRegCode"))
     End Sub
 
     <Fact>
-    Public Sub WithoutKnownHeadersTheFirstTwoColumnsAreTaken()
+    Public Sub TheHeaderRowChoosesTheColumns()
         Import("id;code" & vbCrLf & "T100;38001010001" & vbCrLf, False)
         Assert.Equal({"T100", "OLD2", "OLD3"}, Host.Column("WRPerson", "EmplRegCode"))
+        Import("Töötaja isikukood;TÖR ID" & vbCrLf & "49002020002;T200" & vbCrLf, False)
+        Assert.Equal({"T100", "T200", "OLD3"}, Host.Column("WRPerson", "EmplRegCode"))
     End Sub
 
     <Fact>
