@@ -191,8 +191,8 @@ labEnd: 'end of the main processing+ autoclose after errors also
             fileErr.Write(vbNewLine & "****** Errors " & Today & " " & TimeOfDay & " ******" & vbNewLine & err_out)
             fileErr.Close()
             If mCallback IsNot Nothing Then
-                mCallback.Notify(124, 1, " ", Nothing)
-                mCallback.Notify(124, 0, "", Nothing)
+                mCallback.Notify(124, enuSAFNotifies.SAFCallNotifiesSetProgressText, " ", Nothing)
+                mCallback.Notify(124, enuSAFNotifies.SAFCallNotifiesSetProgressPerc, "", Nothing)
 
                 CMsg = New frmImpMessagesBase
                 CMsg.Messages = err_out
@@ -219,7 +219,7 @@ labErrHandler:
             fileErr = New StreamWriter(FileName & ".err", True)
             fileErr.Write(vbNewLine & "****** Errors " & Today & " " & TimeOfDay & " ******" & vbNewLine & err_sub & vbNewLine & Err.Description)
             fileErr.Close()
-            If mCallback IsNot Nothing Then mCallback.Notify(124, 1, " ", Nothing)
+            If mCallback IsNot Nothing Then mCallback.Notify(124, enuSAFNotifies.SAFCallNotifiesSetProgressText, " ", Nothing)
             If mCallback IsNot Nothing Then mCallback.MsgBox(124, err_sub & vbNewLine & Err.Description, SAFTypeLibNET.SAFMsgBoxStyle.MsgBoxExclamation, "", "", 0)
         End If
 

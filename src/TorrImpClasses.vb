@@ -293,9 +293,7 @@ Public Class TorrImp
         If Trim(ErrorMsg) = "" Then
             If Not mCallback Is Nothing Then
                 mCallback.Notify(124, enuSAFNotifies.ProcessBegin, " ")
-                ' 64 is the MsgBox information style. 48 at the error message is the
-                ' exclamation style.
-                mCallback.MsgBox(124, UIStrings.SStr(UIStrings.safStrings.str_ImpOK), 64)
+                mCallback.MsgBox(124, UIStrings.SStr(UIStrings.safStrings.str_ImpOK), SAFMsgBoxStyle.vbInformation)
             End If
         Else
             ' The error file is the import name with its last three characters replaced, e.g.
@@ -330,7 +328,7 @@ LI_Exit:
             ErrOut.Close()
             If Not mCallback Is Nothing Then
                 mCallback.Notify(124, enuSAFNotifies.ProcessBegin, " ")
-                mCallback.MsgBox(124, errMsg & vbNewLine & s, 48)
+                mCallback.MsgBox(124, errMsg & vbNewLine & s, SAFMsgBoxStyle.vbExclamation)
             End If
         End If
         On Error Resume Next
