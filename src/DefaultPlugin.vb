@@ -37,8 +37,7 @@ Public Class DefaultPlugin
             Case "TorrExp"
                 Plugin = New TorrExp
             Case "StatReport14622018"
-                Dim p As New StatReport14622018
-                Return p
+                Plugin = New StatReport14622018
             Case Else
         End Select
         Return Plugin

@@ -19,8 +19,7 @@ Public Class StatReport14622018
     Private me_Properties As SAFParamsTypeLib.ISAFParams
     Private Property SAFPluginNET_ISAFImportExportNET_Properties As SAFParamsTypeLib.ISAFParams Implements SAFPluginNET.ISAFImportExportNET.Properties
         Get
-            Dim p = me_Properties
-            Return p
+            Return me_Properties
         End Get
         Set(value As SAFParamsTypeLib.ISAFParams)
             me_Properties = value

@@ -203,7 +203,6 @@ Public Class TorrExp
 
         ' From here on, errors no longer jump to the handler below.
         On Error Resume Next
-        On Error Resume Next
         errore = False
 
         If Trim(export_errors) <> "" Then
