@@ -70,7 +70,7 @@ Public Class StatReport14622018
 
         'Open template
         Dim ePPexcel As ExcelPackage = Nothing
-        Dim ws As ExcelWorkbook = Nothing
+        Dim wb As ExcelWorkbook = Nothing
         Dim xl As ExcelWorksheet = Nothing
 
         ' The template has to sit next to the application executable.
@@ -100,9 +100,9 @@ Public Class StatReport14622018
             GoTo labEnd
         End If
 
-        ws = ePPexcel.Workbook
+        wb = ePPexcel.Workbook
         ' Looked up by sheet name, so renaming the sheet in the template breaks the export.
-        xl = ws.Worksheets("worksheet")
+        xl = wb.Worksheets("worksheet")
 
 
         'insert values to the template
@@ -176,8 +176,8 @@ labEnd: 'end of the main processing+ autoclose after errors also
         If xl IsNot Nothing Then
             xl.Dispose()
         End If
-        If ws IsNot Nothing Then
-            ws.Dispose()
+        If wb IsNot Nothing Then
+            wb.Dispose()
         End If
         If ePPexcel IsNot Nothing Then
             ePPexcel.Dispose()

@@ -172,19 +172,19 @@ Public Class TorrImp
         Dim J As Integer
         Dim sPersCode As String
         Dim errMsg As String
-        Dim FilltimeEndError As String
+        Dim MissingPersons As String
         Dim sCaption As String
         Dim sRet As Boolean
         Dim s As String
         Dim Utf As Boolean
         Dim ErrOut As StreamWriter
         Dim obj As ISAFObject
-        Dim Person As String
-        Dim PersS As String
+        Dim sHeader As String
+        Dim sTorId As String
         Dim PersonId As Integer
         Dim ErrorMsg As String = ""
 
-        FilltimeEndError = ""
+        MissingPersons = ""
         errMsg = ""
         obj = Nothing
         sCaption = UIStrings.SStr(UIStrings.safStrings.str_ImpMessages)
@@ -239,14 +239,14 @@ Public Class TorrImp
                 'first row
                 For J = 0 To UBound(ss)
                     If Utf Then
-                        Person = Trim(ss(J))
+                        sHeader = Trim(ss(J))
                     Else
-                        Person = Trim(UTF8_Decode(ss(J)))
+                        sHeader = Trim(UTF8_Decode(ss(J)))
                     End If
                     ' Option Compare Text makes these header matches case-insensitive.
-                    If Person = "TÖR ID" Then
+                    If sHeader = "TÖR ID" Then
                         Idx_TorId = J
-                    ElseIf Person = "Töötaja isikukood" Then
+                    ElseIf sHeader = "Töötaja isikukood" Then
                         Idx_Pers = J
                     End If
                     If Idx_TorId > -1 And Idx_Pers > -1 Then Exit For
@@ -258,10 +258,10 @@ Public Class TorrImp
                 mCallback.Notify(124, enuSAFNotifies.CloseDialog)
             Else
                 If Utf Then
-                    PersS = Trim(ss(Idx_TorId))
+                    sTorId = Trim(ss(Idx_TorId))
                     sPersCode = Trim(ss(Idx_Pers))
                 Else
-                    PersS = Trim(UTF8_Decode(ss(Idx_TorId)))
+                    sTorId = Trim(UTF8_Decode(ss(Idx_TorId)))
                     sPersCode = Trim(UTF8_Decode(ss(Idx_Pers)))
                 End If
 
@@ -272,11 +272,11 @@ Public Class TorrImp
                 ' string literal.
                 If obj.Find("identitycode='" & Replace(sPersCode, "'", "''") & "'") Then
                     PersonId = obj.Field("id")
-                    mSAFConnect.ExecuteSQL("update wrperson set emplregcode='" & Replace(PersS, "'", "''") & "' where id=" & PersonId)
+                    mSAFConnect.ExecuteSQL("update wrperson set emplregcode='" & Replace(sTorId, "'", "''") & "' where id=" & PersonId)
                 Else
                     ' Unknown ID codes are collected one per line and reported after all rows
                     ' are processed.
-                    FilltimeEndError = FilltimeEndError & sPersCode & vbCrLf
+                    MissingPersons = MissingPersons & sPersCode & vbCrLf
                 End If
 
                 mCallback.Notify(124, enuSAFNotifies.CloseDialog)
@@ -284,7 +284,7 @@ Public Class TorrImp
 
         Next I
 
-        If FilltimeEndError <> "" Then ErrorMsg = UIStrings.SStr(UIStrings.safStrings.str_MissingPersons) & vbCrLf & FilltimeEndError
+        If MissingPersons <> "" Then ErrorMsg = UIStrings.SStr(UIStrings.safStrings.str_MissingPersons) & vbCrLf & MissingPersons
 
         sRet = True
 
