@@ -2,7 +2,6 @@ Option Compare Text
 Option Strict Off
 Option Explicit On
 
-Imports Microsoft.VisualBasic.HideModuleNameAttribute
 ''' <summary>
 ''' Entry point for listing and creating the TÖR CSV import and export plugins and the 14622018
 ''' statistics export.

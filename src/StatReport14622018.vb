@@ -3,7 +3,6 @@ Option Strict Off
 Option Explicit On
 Imports Mellaria.SAF.SAFTypeLibNET
 Imports Mellaria.SAF.SAFCompNET
-Imports Microsoft.VisualBasic.HideModuleNameAttribute
 Imports OfficeOpenXml
 Imports System.IO
 

@@ -8,7 +8,6 @@ Imports Mellaria.SAF.SAFPluginNET
 Imports Mellaria.SAF.ServFunctions
 Imports Mellaria.SAF.ScriptProxy
 Imports Mellaria.SAF.SAFCompNET
-Imports Mellaria.SAF.UIStrings
 
 Imports System.IO
 Imports System.Text
